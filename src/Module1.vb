@@ -137,6 +137,7 @@ Public Module Module1
             obj = wc.OpenRead("http://www.whatismyip.org/")
             sr = New StreamReader(obj)
             output = sr.ReadToEnd
+            sr.Close()
 
             ' The whole response body is stored and compared as-is, so any change in its text
             ' counts as an address change.
