@@ -47,9 +47,12 @@ Public Module Module1
         End Sub
 
         Private Shared Sub OnTimedEvent(ByVal source As Object, ByVal e As ElapsedEventArgs)
-            GetIP()
-            CompareIP()
-            Console.WriteLine("Waiting " & CStr(Interval / 60000) & " minute(s) until next check.")
+            ' A check that outlasts the interval makes the next tick wait for it.
+            SyncLock aTimer
+                GetIP()
+                CompareIP()
+                Console.WriteLine("Waiting " & CStr(Interval / 60000) & " minute(s) until next check.")
+            End SyncLock
         End Sub
     End Class
 
