@@ -31,7 +31,7 @@ Public Module Module1
     Private Config1 As New Config
 
     Public Class ConsoleProp
-        Const STD_OUTPUT_HANDLE = -11
+        Public Const STD_OUTPUT_HANDLE = -11
 
         Declare Sub SetConsoleTitle Lib "kernel32" Alias "SetConsoleTitle" (ByVal lpTitleStr As String)
         Declare Function SetConsoleTextAttribute Lib "kernel32" (ByVal hConsoleOutput As IntPtr, ByVal wAttributes As Int32) As Int32
@@ -239,11 +239,11 @@ Public Module Module1
         Console.WriteLine("Please enter the password for " & Config1.Eaddress)
         Console.Write("Password: ")
         ' Attribute 0 draws text black on black so the typed password stays invisible, and 7
-        ' restores light grey on black. GetStdHandle(-11) is the standard output handle.
-        ConsoleProp.SetConsoleTextAttribute(ConsoleProp.GetStdHandle(-11), 0)
+        ' restores light grey on black.
+        ConsoleProp.SetConsoleTextAttribute(ConsoleProp.GetStdHandle(ConsoleProp.STD_OUTPUT_HANDLE), 0)
         Password = Console.ReadLine
         Console.WriteLine()
-        ConsoleProp.SetConsoleTextAttribute(ConsoleProp.GetStdHandle(-11), 7)
+        ConsoleProp.SetConsoleTextAttribute(ConsoleProp.GetStdHandle(ConsoleProp.STD_OUTPUT_HANDLE), 7)
 
         Start()
         ' The timer raises its events on thread-pool threads, so this loop keeps the process alive
