@@ -41,7 +41,7 @@ Public Module Module1
     Public Class Ticker
         Public Shared aTimer As New System.Timers.Timer()
 
-        Public Shared Sub Main()
+        Public Shared Sub Start()
             AddHandler aTimer.Elapsed, AddressOf OnTimedEvent
             aTimer.Enabled = True
         End Sub
@@ -219,7 +219,7 @@ Public Module Module1
             ' one full interval later.
             GetIP()
             Console.WriteLine("Waiting " & CStr(Interval / 60000) & " minute(s) until next check.")
-            Ticker.Main()
+            Ticker.Start()
         Catch ex As Exception
             Console.WriteLine()
             Console.WriteLine("Invalid interval entered.")
