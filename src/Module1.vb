@@ -132,19 +132,15 @@ Public Module Module1
     Public Sub GetIP()
         Dim wc As WebClient
         wc = New WebClient()
-        Dim output As String
         Dim sr As StreamReader
-        Dim obj As Stream
 
         Try
-            obj = wc.OpenRead("http://www.whatismyip.org/")
-            sr = New StreamReader(obj)
-            output = sr.ReadToEnd
-            sr.Close()
-
+            sr = New StreamReader(wc.OpenRead("http://www.whatismyip.org/"))
             ' The whole response body is stored and compared as-is, so any change in its text
             ' counts as an address change.
-            ReceivedIP = output
+            ReceivedIP = sr.ReadToEnd
+            sr.Close()
+
             ' OldIP is seeded here so the following CompareIP sees no change and the first address
             ' is mailed only once. If every fetch fails, Checked stays False, and the first later
             ' success is treated as the first detection.
