@@ -51,7 +51,7 @@ Public Module Module1
             SyncLock aTimer
                 GetIP()
                 CompareIP()
-                Console.WriteLine("Waiting " & CStr(Interval / 60000) & " minute(s) until next check.")
+                Console.WriteLine("Waiting " & Interval / 60000 & " minute(s) until next check.")
             End SyncLock
         End Sub
     End Class
@@ -119,7 +119,7 @@ Public Module Module1
     ''' encloses each string in quotes.
     ''' </summary>
     Public Sub Log(ByVal Input As String)
-        FileOpen(1, "dip-n_log.txt", OpenMode.Append) : WriteLine(1, "<" & CStr(Date.Now) & ">" & " " & Input) : FileClose(1)
+        FileOpen(1, "dip-n_log.txt", OpenMode.Append) : WriteLine(1, "<" & Date.Now & ">" & " " & Input) : FileClose(1)
     End Sub
     Public Sub LogLine()
         ' The blank line separates runs and is skipped when the log does not exist yet.
@@ -179,7 +179,7 @@ Public Module Module1
         ' The message is sent from and to the same configured address.
         myMail.From = Chr(34) & "dip-n v0.2" & Chr(34) & " <" & Config1.Eaddress & ">"
         myMail.Body = "External IP: " & ReceivedIP & "<br>Thank you for using dip-n v0.2 Copyright 2005 Sam Porter"
-        myMail.Subject = "Your IP as of " & CStr(Date.Now)
+        myMail.Subject = "Your IP as of " & Date.Now
         ' The body uses <br>, so it must go out as HTML.
         myMail.BodyFormat = MailFormat.Html
         myMail.Fields.Add("http://schemas.microsoft.com/cdo/configuration/smtpauthenticate", "2")
@@ -214,7 +214,7 @@ Public Module Module1
             ' The first check runs at once and records the baseline. The timer's first check comes
             ' one full interval later.
             GetIP()
-            Console.WriteLine("Waiting " & CStr(Interval / 60000) & " minute(s) until next check.")
+            Console.WriteLine("Waiting " & Interval / 60000 & " minute(s) until next check.")
             Ticker.Start()
         Catch ex As Exception
             Console.WriteLine()
