@@ -125,7 +125,6 @@ Public Module Module1
         ' The blank line separates runs and is skipped when the log does not exist yet.
         If File.Exists("dip-n_log.txt") Then
             FileOpen(1, "dip-n_log.txt", OpenMode.Append) : WriteLine(1) : FileClose(1)
-        Else
         End If
     End Sub
 
